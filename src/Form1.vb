@@ -22,11 +22,13 @@ Public Class Form1
 
         Dim Val As Byte
 
-        ' DataReceived is raised on a port thread, and each event reads one character. A character
+        ' DataReceived is raised on a port thread, and each event reads every character waiting. A character
         ' code above 255 makes CByte throw OverflowException.
-        Val = CByte(m_CommPort.ReadChar())
+        Do While m_CommPort.BytesToRead > 0
+            Val = CByte(m_CommPort.ReadChar())
 
-        Call SetText(Me, Chr(Val))
+            Call SetText(Me, Chr(Val))
+        Loop
 
 
     End Sub
