@@ -39,8 +39,8 @@ Public Class Form1
             'If an Invoke is required, then we probably need to thread to the
             'Asynchronous thread
             Dim d As New StDelegate(AddressOf SetText)
-            ' Invoke blocks the reading thread until the UI thread has appended the text.
-            Info.Invoke(d, New Object() {Info, value})
+            ' BeginInvoke hands the text to the UI thread without waiting, so closing the window never blocks the reading thread.
+            Info.BeginInvoke(d, New Object() {Info, value})
         Else
             Me.TextBox1.Text += value
         End If

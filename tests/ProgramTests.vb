@@ -21,9 +21,15 @@ Public Class ProgramTests
         program.Join()
     End Sub
 
-    Private Shared Function Device() As IO.Ports.SerialPort
+    ' Opens the device's end and sends what is given, once COM6 holds it all.
+    Private Function Device(Optional ByVal sent As String = "") As IO.Ports.SerialPort
         Dim port As New IO.Ports.SerialPort("device") With {.ReadTimeout = 5000}
         port.Open()
+        port.Write(sent)
+        Dim deadline = Date.Now.AddSeconds(5)
+        Do Until form.m_CommPort.BytesToRead = sent.Length OrElse Date.Now > deadline
+            Thread.Sleep(20)
+        Loop
         Return port
     End Function
 
@@ -53,12 +59,7 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub WhatTheDeviceSendsAtOnceAppearsInTextBox1()
-        Using port = Device()
-            port.Write("Hi")
-            Dim deadline = Date.Now.AddSeconds(5)
-            Do Until form.m_CommPort.BytesToRead = 2 OrElse Date.Now > deadline
-                Thread.Sleep(20)
-            Loop
+        Using port = Device("Hi")
             ' Raised once, from this thread, as the framework would from a port thread.
             Start.RaiseDataReceived(form.m_CommPort)
             Assert.Equal("Hi", form.Invoke(New Func(Of String)(Function() form.TextBox1.Text)))
@@ -72,5 +73,28 @@ Public Class ProgramTests
         Assert.True(program.Join(10000))
         Assert.True(form.IsDisposed)
         Assert.False(port.IsOpen)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingWindowWhileDataArrivesNeitherHangsNorThrows()
+        Using port = Device("Hi")
+            Dim fault As Exception = Nothing
+            ' The port thread raises DataReceived while the window is busy, and the window then closes.
+            Dim reader As New Thread(Sub()
+                                         Try
+                                             Start.RaiseDataReceived(form.m_CommPort)
+                                         Catch ex As Exception
+                                             fault = ex
+                                         End Try
+                                     End Sub)
+            form.Invoke(New MethodInvoker(Sub()
+                                              reader.Start()
+                                              Thread.Sleep(500)
+                                              form.Close()
+                                          End Sub))
+            Assert.True(reader.Join(5000))
+            Assert.True(program.Join(10000))
+            Assert.Null(fault)
+        End Using
     End Sub
 End Class
